@@ -151,7 +151,7 @@ Public Class RadicalSnowman
 
 #Region "Key handlers"
 
-    Private Sub keyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyDown
+    Private Sub keyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles MyBase.KeyDown
 
         If Not bModOK OrElse Not bModLoaded Then Exit Sub
 
@@ -232,7 +232,7 @@ Public Class RadicalSnowman
         End If
     End Sub
 
-    Private Sub keyUp(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyUp
+    Private Sub keyUp(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles MyBase.KeyUp
         If Not bModOK OrElse Not bModLoaded Then Exit Sub
 
 
@@ -665,10 +665,11 @@ Public Class RadicalSnowman
     End Sub
 
     Private Sub GraphicsEventHandler(ByVal sender As Object, ByVal e As GTA.GraphicsEventArgs) Handles Me.PerFrameDrawing
-        ' DisplayMessage and mMenu exist only after loading completes.
+        ' DisplayMessage exists from the first loading attempt, so the multiplayer refusal is shown
+        ' too. mMenu exists only after loading completes.
+        'show debug message
+        If DisplayMessage IsNot Nothing Then DisplayMessage.Tick(e)
         If bModLoaded Then
-            'show debug message
-            DisplayMessage.Tick(e)
             'show menu
             mMenu.Tick(e.Graphics)
         End If

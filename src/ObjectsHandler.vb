@@ -1,0 +1,2 @@
+Public Class ObjectsHandler
+End Class
