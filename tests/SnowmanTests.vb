@@ -122,7 +122,6 @@ Public Class SnowmanTests
 
     <Fact>
     Sub RidesAlongTheCameraWithJets()
-        Game.GameCamera.Rotation = New Vector3(0, 0, 90)
         boardOn()
         Game.GameCamera.Rotation = New Vector3(0, 0, 90)
         Game.KeysHeld.Add(GameKey.MoveForward)
@@ -262,9 +261,9 @@ Public Class SnowmanTests
     Sub MessageIsDrawnUntilItsTimeIsUp()
         build()
         loadTick()
-        RadicalSnowman.msg("Hello", 200)
+        RadicalSnowman.msg("Hello", 500)
         Assert.Equal({"Hello"}, drawn())
-        Threading.Thread.Sleep(300)
+        Threading.Thread.Sleep(600)
         Assert.Empty(drawn())
     End Sub
 
