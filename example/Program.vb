@@ -52,17 +52,10 @@ Module Program
     ' Native calls and the stand-in's records in order, a repeat counted; console lines; the board.
     Private Sub report()
         Dim calls = GTA.Native.Function.Calls
-        Dim seen As New List(Of String)
-        Dim counts As New Dictionary(Of String, Integer)
-        For Each c In calls.Skip(callsSeen)
-            Dim entry = c.Key + "(" + String.Join(", ", c.Value.Select(AddressOf show)) + ")"
-            If Not counts.ContainsKey(entry) Then seen.Add(entry)
-            counts(entry) = If(counts.ContainsKey(entry), counts(entry), 0) + 1
+        For Each repeats In calls.Skip(callsSeen).GroupBy(Function(c) c.Key + "(" + String.Join(", ", c.Value.Select(AddressOf show)) + ")")
+            Console.WriteLine("  " + repeats.Key + If(repeats.Count() > 1, " x" & repeats.Count(), ""))
         Next
         callsSeen = calls.Count
-        For Each entry In seen
-            Console.WriteLine("  " + entry + If(counts(entry) > 1, " x" & counts(entry), ""))
-        Next
         For Each entry In Game.Console.Lines.Skip(linesSeen)
             Console.WriteLine("  console: " + entry)
         Next
