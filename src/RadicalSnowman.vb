@@ -22,8 +22,7 @@ Public Class RadicalSnowman
 
     Private Sub loadMod()
         ' Loading waits for the first tick at least 300 ms after construction. bModLoaded is set
-        ' only at the end, so any early exit below makes the tick call loadMod again on later
-        ' ticks.
+        ' at the end, or on refusal with bModOK False, so the tick calls loadMod only until then.
         If Not bModLoaded AndAlso Now.Subtract(timerLoadMod).TotalMilliseconds > 300 Then
 
             TRandom = New Random(Now.Millisecond) 'make sure it will be a good randon starting number
@@ -45,6 +44,7 @@ Public Class RadicalSnowman
             If Not bModOK Then
                 msg(myNative.getScriptName() + ": You can't use this script in this kind of MP mode, only in party mode.", 3000)
                 GTA.Game.Console.Print(myNative.getScriptName() + ": You can't use this script in multiplayer because this is considered cheating.")
+                bModLoaded = True
                 Exit Sub
             End If
 
@@ -510,6 +510,7 @@ Public Class RadicalSnowman
 
     Private Sub turnOff()
         bSnowMan = False
+        bJumpPush = False
         If bRestoreTimescale Then
             bRestoreTimescale = False
             Game.TimeScale = 1
@@ -669,7 +670,7 @@ Public Class RadicalSnowman
         ' too. mMenu exists only after loading completes.
         'show debug message
         If DisplayMessage IsNot Nothing Then DisplayMessage.Tick(e)
-        If bModLoaded Then
+        If bModOK AndAlso bModLoaded Then
             'show menu
             mMenu.Tick(e.Graphics)
         End If

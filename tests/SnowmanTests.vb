@@ -94,8 +94,10 @@ Public Class SnowmanTests
         Assert.False(IO.File.Exists(iniFile))
         key(Keys.O)
         Assert.Empty(World.Objects)
+        build()
+        answers("IS_NETWORK_SESSION") = True
         answers("IS_PARTY_MODE") = True
-        snowman.DoTick()
+        loadTick()
         Assert.Contains("Radical Snowman mod v1.0 by PelriRia", Game.Console.Lines)
     End Sub
 
