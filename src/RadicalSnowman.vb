@@ -6,7 +6,7 @@ Public Class RadicalSnowman
 
     Dim scriptDisplayName As String = "Radical Snowman"
     Dim scriptCommandLine As String = "RadicalSnowman"
-    Dim sGUI As String = "e0880193-0ee1-4eac-99c2-cb6d7ac07ee0"
+    Dim sGUID As String = "e0880193-0ee1-4eac-99c2-cb6d7ac07ee0"
 
     Dim modFilesFolder As String = ""
     Dim bModOK As Boolean = False
@@ -103,7 +103,7 @@ Public Class RadicalSnowman
     Private Sub waitForModMenuResponse()
         Try
             ' The GUID has to be set before the loop, since it is sent as this mod's id.
-            Me.GUID = New Guid(sGUI)
+            Me.GUID = New Guid(sGUID)
 
             Dim tbefore = Now
 
@@ -283,9 +283,9 @@ Public Class RadicalSnowman
                 Exit Sub
             End If
 
-            Dim bMovingMouse As Boolean = myNative.isGameKeyDown(GameKey.MoveForward)
+            Dim bMovingForward As Boolean = myNative.isGameKeyDown(GameKey.MoveForward)
 
-            If bMovingMouse Then
+            If bMovingForward Then
                 ' While a grab holds time frozen, the push keeps the direction it had before the
                 ' freeze.
                 If Not bRestoreTimescale Then
@@ -303,33 +303,33 @@ Public Class RadicalSnowman
                 End If
             End If
 
-            ' startPropelerSound True means the jets are off. When idle with no awaited animation,
+            ' startPropellerSound True means the jets are off. When idle with no awaited animation,
             ' they are stopped once. Otherwise the first tick gets a sound id and the next tick
             ' starts the sound and both jets.
-            If Not bMovingMouse AndAlso animToWait = "" Then
-                If Not startPropelerSound Then
-                    startPropelerSound = True
+            If Not bMovingForward AndAlso animToWait = "" Then
+                If Not startPropellerSound Then
+                    startPropellerSound = True
                     If soundID > -1 Then SomeNativeCalls.stopSound(soundID)
-                    If properlerFXID1 > -1 Then
-                        SomeNativeCalls.stopPTFX(properlerFXID1)
-                        properlerFXID1 = -1
+                    If propellerFXID1 > -1 Then
+                        SomeNativeCalls.stopPTFX(propellerFXID1)
+                        propellerFXID1 = -1
                     End If
 
-                    If properlerFXID2 > -1 Then
-                        SomeNativeCalls.stopPTFX(properlerFXID2)
-                        properlerFXID2 = -1
+                    If propellerFXID2 > -1 Then
+                        SomeNativeCalls.stopPTFX(propellerFXID2)
+                        propellerFXID2 = -1
                     End If
                 End If
             Else
                 If soundID = -1 Then
                     soundID = SomeNativeCalls.getSoundID()
-                    startPropelerSound = True
+                    startPropellerSound = True
                 Else
-                    If startPropelerSound Then
-                        startPropelerSound = False
+                    If startPropellerSound Then
+                        startPropellerSound = False
                         SomeNativeCalls.playSoundFromObject("water_hydrant_spawned", snowman_main, soundID)
-                        properlerFXID1 = SomeNativeCalls.startPTFXOnObjectBone("water_carwash_jets", snowman_main, CType(7, Bone), New Vector3(0.03, 0, 0), New Vector3(0, 0, 270), 1.5)
-                        properlerFXID2 = SomeNativeCalls.startPTFXOnObjectBone("water_carwash_jets", snowman_main, CType(8, Bone), New Vector3(0.03, 0, 0), New Vector3(0, 0, 270), 1.5)
+                        propellerFXID1 = SomeNativeCalls.startPTFXOnObjectBone("water_carwash_jets", snowman_main, CType(7, Bone), New Vector3(0.03, 0, 0), New Vector3(0, 0, 270), 1.5)
+                        propellerFXID2 = SomeNativeCalls.startPTFXOnObjectBone("water_carwash_jets", snowman_main, CType(8, Bone), New Vector3(0.03, 0, 0), New Vector3(0, 0, 270), 1.5)
                     End If
                 End If
             End If
@@ -520,19 +520,19 @@ Public Class RadicalSnowman
         deactivateCam()
         Player.Character.Detach()
         Player.Character.Visible = True
-        ' startPropelerSound False means the jets are running. They are stopped and marked off
+        ' startPropellerSound False means the jets are running. They are stopped and marked off
         ' here.
-        If Not startPropelerSound Then
-            startPropelerSound = True
+        If Not startPropellerSound Then
+            startPropellerSound = True
             If soundID > -1 Then SomeNativeCalls.stopSound(soundID)
-            If properlerFXID1 > -1 Then
-                SomeNativeCalls.stopPTFX(properlerFXID1)
-                properlerFXID1 = -1
+            If propellerFXID1 > -1 Then
+                SomeNativeCalls.stopPTFX(propellerFXID1)
+                propellerFXID1 = -1
             End If
 
-            If properlerFXID2 > -1 Then
-                SomeNativeCalls.stopPTFX(properlerFXID2)
-                properlerFXID2 = -1
+            If propellerFXID2 > -1 Then
+                SomeNativeCalls.stopPTFX(propellerFXID2)
+                propellerFXID2 = -1
             End If
         End If
         Try
@@ -552,9 +552,9 @@ Public Class RadicalSnowman
     Dim bSnowMan As Boolean = False
 
     Dim soundID As Integer = -1
-    Dim startPropelerSound As Boolean = True
-    Dim properlerFXID1 As Integer = -1
-    Dim properlerFXID2 As Integer = -1
+    Dim startPropellerSound As Boolean = True
+    Dim propellerFXID1 As Integer = -1
+    Dim propellerFXID2 As Integer = -1
 
 #End Region
 
@@ -641,7 +641,7 @@ Public Class RadicalSnowman
                     myControl.UpdateAnalogueSticksData(0)
 
                     camRotation.X += myControl.rightStick.Y * -0.01
-                    camRotation.Z += myControl.leftSitck.X * -0.01
+                    camRotation.Z += myControl.leftStick.X * -0.01
 
                     ' Camera pitch is kept between -45 and 50.
                     camRotation.X = Math.Min(camRotation.X, 50)

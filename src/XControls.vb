@@ -7,7 +7,7 @@ Public Class XControls
     Public ReadOnly BUTTON_B As Integer = 17
 
     ' Filled by UpdateAnalogueSticksData.
-    Public leftSitck As Drawing.Point
+    Public leftStick As Drawing.Point
     Public rightStick As Drawing.Point
 
     ' The state each button had when isButtonJustPressed last looked at it.
@@ -31,7 +31,7 @@ Public Class XControls
     Public Sub UpdateAnalogueSticksData(ByVal pad As Integer)
         Dim s() As Pointer = {New Pointer(GetType(Integer)), New Pointer(GetType(Integer)), New Pointer(GetType(Integer)), New Pointer(GetType(Integer))}
         Native.Function.Call("GET_POSITION_OF_ANALOGUE_STICKS", pad, s(0), s(1), s(2), s(3))
-        leftSitck = New Drawing.Point(s(0).Value, s(1).Value)
+        leftStick = New Drawing.Point(s(0).Value, s(1).Value)
         rightStick = New Drawing.Point(s(2).Value, s(3).Value)
     End Sub
 
