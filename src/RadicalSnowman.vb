@@ -36,8 +36,6 @@ Public Class RadicalSnowman
             ' bModOK False and stops loading below.
             bModOK = Not Native.Function.Call(Of Boolean)("IS_NETWORK_SESSION") OrElse Native.Function.Call(Of Boolean)("IS_PARTY_MODE") OrElse Native.Function.Call(Of Boolean)("IS_IN_LAN_MODE")
 
-            TRandom = New Random(Now.Millisecond) 'make sure it will be a good randon starting number
-
             myNative = New SomeNativeCalls()
             myControl = New XControls()
 
@@ -57,8 +55,8 @@ Public Class RadicalSnowman
             BindScriptCommand("closemenu", AddressOf mainMenuClose)
             BindScriptCommand("added", AddressOf modMenuAdded)
 
-            Dim sAux = myNative.mainSettings.settingsGetString("Help", "hotkeys", "http://telmevo.blogspot.com/2014/04/how-to-customize-keyboard-controls.html", True)
-            sAux = myNative.mainSettings.settingsGetString("Help", "xbox_buttons", "http://telmevo.blogspot.com/2014/04/how-to-customize-xbox-controlls.html", True)
+            myNative.mainSettings.settingsGetString("Help", "hotkeys", "http://telmevo.blogspot.com/2014/04/how-to-customize-keyboard-controls.html", True)
+            myNative.mainSettings.settingsGetString("Help", "xbox_buttons", "http://telmevo.blogspot.com/2014/04/how-to-customize-xbox-controlls.html", True)
 
             Try 'you can cause exaception here, whater direcotory do not create for some reason    
                 ' An empty folder name skips creation. Errors here are swallowed so that loading
@@ -294,13 +292,9 @@ Public Class RadicalSnowman
                     lastMoveDir = newDirection
                 End If
             Else
-                If Now.Subtract(timerCloseToGround).TotalMilliseconds < 25 Then
-                    ' With no forward input the push decays by 0.9 each tick. After 10 ticks about
-                    ' 35% remains (0.9^10 ≈ 0.35).
-                    lastMoveDir = lastMoveDir * 0.9
-                Else
-                    lastMoveDir = lastMoveDir * 0.9
-                End If
+                ' With no forward input the push decays by 0.9 each tick. After 10 ticks about
+                ' 35% remains (0.9^10 ≈ 0.35).
+                lastMoveDir = lastMoveDir * 0.9
             End If
 
             ' startPropellerSound True means the jets are off. When idle with no awaited animation,
@@ -374,9 +368,7 @@ Public Class RadicalSnowman
 
             tmpHeadingDiff = SomeNativeCalls.headingDiff(Game.CurrentCamera.Heading, snowman_main.Heading + 90)
             Dim rotVel As Double
-            Dim maxRotVel As Double = 5
-
-            maxRotVel = 200
+            Dim maxRotVel As Double = 200
 
             ' Yaw rate is 10 times the heading gap, clamped to ±200. A 15 degree gap gives 150; a
             ' 30 degree gap gives 300, clamped to 200.
@@ -385,8 +377,7 @@ Public Class RadicalSnowman
             rotVel = Math.Min(maxRotVel, rotVel)
             rotVel = Math.Max(maxRotVel * -1, rotVel)
 
-            Dim ratioMult As Double = 1
-            ratioMult = 0.01
+            Dim ratioMult As Double = 0.01
 
             ' Pitch is damped by X * -0.5 * fpsCoef * 0.01, clamped to ±100. For example, X = 20
             ' with coef 1 gives -0.1.
