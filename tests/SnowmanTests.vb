@@ -1,5 +1,5 @@
-' The script is built and driven as the host does it, beside the mod-menu stand-in: one test a
-' job of gaps.md, then the rules the jobs rest on. The game is shared, so tests run one by one.
+' The script is built and driven as the host does it, beside the mod-menu stand-in: one test for
+' each job, then the rules the jobs rest on. The game is shared, so tests run one by one.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class SnowmanTests
